@@ -51,7 +51,7 @@ Public Class TestappTests
     Public Sub GatesRefuseAnUnverifiedLicense()
         Dim err As Integer
         Dim env = lim_create_env(2048, 256, err)
-        Dim lic = lim_create_lic_fromfile(lim_create_env(2048, 256, err), WrongSignedLicense(), err)
+        Dim lic = lim_create_lic_fromfile(env, WrongSignedLicense(), err)
         Dim results As New List(Of Integer)
         Dim text As String = Capture(Sub()
                                          results.Add(testapp.Quick_Sort(lic, {3, 1, 2}))
